@@ -89,7 +89,7 @@ Public Class LicenseGuard
         Dim d = Load()
         ' The first acceptance time is kept, and later calls change nothing.
         If Not d.PrivacyAt.HasValue Then
-            d.PrivacyAt = LicJson.ToUnix(Clock())
+            d.PrivacyAt = LicJson.ToUnix(Clock.Invoke())
             Save(d)
         End If
     End Sub
@@ -107,12 +107,12 @@ Public Class LicenseGuard
     Private Function Check(f As LicenseFile) As LicenseStatus
         ' The stored last-seen time is passed so a clock turned back can be detected. It is
         ' Nothing if never stored.
-        Return _verifier.Check(f, _device.Value.Hashes, Clock(), _time.Read().Item1)
+        Return _verifier.Check(f, _device.Value.Hashes, Clock.Invoke(), _time.Read().Item1)
     End Function
 
     ''' <summary>Die zuletzt gesehene Zeit fortschreiben. Eine vom Portal bestaetigte, neuere Serverzeit geht vor.</summary>
     Public Sub TouchTime()
-        Dim now = Clock()
+        Dim now = Clock.Invoke()
         Dim store = _time.Read()
         Dim tm = _verifier.VerifyTime(Load().File)
         ' Only a portal time newer than the stored one counts, so an older time token moves
@@ -153,16 +153,16 @@ Public Class LicenseGuard
         Dim until As String = If(s.Until, Nothing)?.ToLocalTime().ToString("dd.MM.yyyy")
         Dim days = If(s.DaysLeft = 1, "noch 1 Tag", $"noch {s.DaysLeft} Tage")
         Select Case s.State
-            Case LicenseState.Licensed : Return $"Lizenz gültig bis {until}"
-            Case LicenseState.Expiring : Return $"Lizenz läuft am {until} ab ({days})"
+            Case LicenseState.Valid : Return $"Lizenz gültig bis {until}"
+            Case LicenseState.ExpiringSoon : Return $"Lizenz läuft am {until} ab ({days})"
             Case LicenseState.Trial : Return $"Testphase bis {until} ({days})"
             Case LicenseState.TrialExpired : Return "Die Testphase ist abgelaufen"
-            ' Expired must carry Until, because .Value is read. Search stays possible for 14 days
+            ' Grace must carry Until, because .Value is read. Search stays possible for 14 days
             ' after it.
-            Case LicenseState.Expired : Return $"Lizenz am {until} abgelaufen. Die Indexierung ist angehalten, die Suche ist noch bis {s.Until.Value.AddDays(14).ToLocalTime():dd.MM.yyyy} möglich"
-            Case LicenseState.SearchOnly : Return $"Lizenz am {until} abgelaufen"
+            Case LicenseState.Grace : Return $"Lizenz am {until} abgelaufen. Die Indexierung ist angehalten, die Suche ist noch bis {s.Until.Value.AddDays(14).ToLocalTime():dd.MM.yyyy} möglich"
+            Case LicenseState.Expired : Return $"Lizenz am {until} abgelaufen"
             Case LicenseState.WrongDevice : Return "Die Lizenz gehört zu einem anderen PC"
-            Case LicenseState.ClockRolledBack : Return "Die Uhr dieses PCs wurde zurückgestellt. Bitte die Uhrzeit korrigieren und danach die Lizenz online abrufen"
+            Case LicenseState.ClockTampered : Return "Die Uhr dieses PCs wurde zurückgestellt. Bitte die Uhrzeit korrigieren und danach die Lizenz online abrufen"
             Case LicenseState.Invalid : Return "Die Lizenz ist ungültig"
             Case Else : Return "WelvoVio ist noch nicht lizenziert"
         End Select
@@ -223,7 +223,7 @@ Public Class LicenseGuard
         MergeAddress(n, f.Address)
         ' Checked without a last-seen time. Invalid, WrongDevice and None abort before anything is
         ' saved.
-        Dim st = _verifier.Check(n, _device.Value.Hashes, Clock(), Nothing)
+        Dim st = _verifier.Check(n, _device.Value.Hashes, Clock.Invoke(), Nothing)
         If st.State = LicenseState.Invalid OrElse st.State = LicenseState.WrongDevice OrElse st.State = LicenseState.None Then _
             Throw New InvalidOperationException("Die Antwort des Lizenzportals ist ungültig. Es wurde nichts geändert. " & st.Reason)
         d.File = n
@@ -277,10 +277,10 @@ Public Class LicenseGuard
                                  .PortalCert = If(f.PortalCert, d.File.PortalCert),
                                  .Revocations = If(f.Revocations, d.File.Revocations),
                                  .Trial = d.File.Trial, .Address = d.File.Address, .Time = d.File.Time}
-            Dim st = _verifier.Check(n, _device.Value.Hashes, Clock(), Nothing)
+            Dim st = _verifier.Check(n, _device.Value.Hashes, Clock.Invoke(), Nothing)
             If st.State = LicenseState.WrongDevice Then Throw New InvalidOperationException("Diese Lizenz gehört zu einem anderen PC.")
-            ' Any state that can search is accepted, plus SearchOnly.
-            If Not st.CanSearch AndAlso st.State <> LicenseState.SearchOnly Then Throw New InvalidOperationException("Die Lizenzdatei ist ungültig. " & st.Reason)
+            ' Any state that can search is accepted, plus Expired.
+            If Not st.CanSearch AndAlso st.State <> LicenseState.Expired Then Throw New InvalidOperationException("Die Lizenzdatei ist ungültig. " & st.Reason)
             Dim prev = SignedToken.Peek(Of Entitlement)(d.File.Entitlement, "ent")
             Dim nxt = SignedToken.Peek(Of Entitlement)(f.Entitlement, "ent")
             ' The same licence with a lower revision is refused. An equal revision may be imported

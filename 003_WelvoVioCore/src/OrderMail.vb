@@ -22,8 +22,8 @@ Public Class OrderMail
         Dim id = LicenseId.Normalize(licenseIdNormalized)
         ' A renewal needs a valid ID and a paid licence state. Trial states lead to a first
         ' purchase.
-        Dim renewal = id IsNot Nothing AndAlso (status.State = LicenseState.Licensed OrElse status.State = LicenseState.Expiring OrElse
-                status.State = LicenseState.Expired OrElse status.State = LicenseState.SearchOnly) ' Trial/TrialExpired nicht verlängerbar, sondern Erstkauf.
+        Dim renewal = id IsNot Nothing AndAlso (status.State = LicenseState.Valid OrElse status.State = LicenseState.ExpiringSoon OrElse
+                status.State = LicenseState.Grace OrElse status.State = LicenseState.Expired) ' Trial/TrialExpired nicht verlängerbar, sondern Erstkauf.
         Dim b As New List(Of String) From {"Guten Tag,", ""}
         If renewal Then
             b.Add("wir möchten unsere WelvoVio-Lizenz um 365 Tage verlängern.")

@@ -31,9 +31,9 @@ Public NotInheritable Class ResultSorter
         Dim list = If(hits, Enumerable.Empty(Of SearchHit)()).ToList()
         Dim primary As IOrderedEnumerable(Of SearchHit)
         Select Case field
-            ' Modified keeps the incoming order as given, or reversed for ascending, with no
+            ' Relevance keeps the incoming order as given, or reversed for ascending, with no
             ' tie-breakers applied.
-            Case ResultSortField.Modified
+            Case ResultSortField.Relevance
                 If Not descending Then list.Reverse()
                 Return list
             Case ResultSortField.Type

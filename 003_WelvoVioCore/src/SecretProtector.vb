@@ -86,4 +86,25 @@ Partial Public NotInheritable Class SecretProtector
         Return blob
     End Function
 
+    ''' <summary>Ver- (<paramref name="protect"/>) oder entschlüsseln im Maschinenkontext: die App verschlüsselt, der Dienst (LocalSystem) entschlüsselt.</summary>
+    Private Shared Function Transform(data() As Byte, protect As Boolean) As Byte()
+        Dim input = ToBlob(data)
+        Dim entropyBlob = ToBlob(Entropy)
+        Dim output As New DATA_BLOB()
+        Try
+            Dim flags = CRYPTPROTECT_UI_FORBIDDEN Or CRYPTPROTECT_LOCAL_MACHINE
+            Dim ok = If(protect,
+                CryptProtectData(input, Nothing, entropyBlob, IntPtr.Zero, IntPtr.Zero, flags, output),
+                CryptUnprotectData(input, IntPtr.Zero, entropyBlob, IntPtr.Zero, IntPtr.Zero, flags, output))
+            If Not ok Then Throw New ComponentModel.Win32Exception(Marshal.GetLastWin32Error())
+            Dim result(output.cbData - 1) As Byte
+            Marshal.Copy(output.pbData, result, 0, output.cbData)
+            Return result
+        Finally
+            If output.pbData <> IntPtr.Zero Then LocalFree(output.pbData)
+            Marshal.FreeHGlobal(input.pbData)
+            Marshal.FreeHGlobal(entropyBlob.pbData)
+        End Try
+    End Function
+
 End Class

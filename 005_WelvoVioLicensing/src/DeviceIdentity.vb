@@ -264,6 +264,36 @@ Partial Public NotInheritable Class DeviceIdentity
         End If
     End Sub
 
+    ''' <summary>Eigenschaft des Plattform-Kryptoanbieters (TPM), z. B. PCP_EKPUB; Nothing mit Notiz, wenn nicht lesbar.</summary>
+    Private Shared Function ReadPcpProperty(name As String, notes As List(Of String)) As Byte()
+        Dim provider As IntPtr
+        Try
+            If NCryptOpenStorageProvider(provider, "Microsoft Platform Crypto Provider", 0) <> 0 Then
+                notes.Add("Plattform-Kryptoanbieter nicht verfuegbar")
+                Return Nothing
+            End If
+            Dim size As Integer
+            If NCryptGetProperty(provider, name, Nothing, 0, size, 0) <> 0 OrElse size <= 0 Then
+                notes.Add("Plattform-Kryptoanbieter leer")
+                Return Nothing
+            End If
+            Dim blob(size - 1) As Byte
+            If NCryptGetProperty(provider, name, blob, size, size, 0) <> 0 Then
+                notes.Add("Plattform-Kryptoanbieter leer")
+                Return Nothing
+            End If
+            Return blob
+        Catch ex As DllNotFoundException
+            notes.Add("Plattform-Kryptoanbieter nicht verfuegbar")
+            Return Nothing
+        Catch ex As EntryPointNotFoundException
+            notes.Add("Plattform-Kryptoanbieter nicht verfuegbar")
+            Return Nothing
+        Finally
+            If provider <> IntPtr.Zero Then NCryptFreeObject(provider)
+        End Try
+    End Function
+
     ''' <summary>Endorsement-Public-Key aus der Registry; Struktur wie Plattform-Kryptoanbieter.</summary>
     Private Shared Function ReadRegistryEk(notes As List(Of String)) As Byte()
         Try

@@ -1,16 +1,3 @@
-Public Enum LicenseState
-    None
-    Trial
-    TrialExpired
-    Valid
-    ExpiringSoon
-    Expired
-    Grace
-    WrongDevice
-    Invalid
-    ClockTampered
-End Enum
-
 Public Class LicenseStatus
     Public Property State As LicenseState
     Public Property Until As Date?

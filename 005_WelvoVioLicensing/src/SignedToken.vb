@@ -49,7 +49,7 @@ Public NotInheritable Class SignedToken
                 Dim read As Integer
                 ' The key must be DER SubjectPublicKeyInfo; malformed bytes throw
                 ' CryptographicException, which yields Nothing.
-                ecKey.ImportSubjectPublicKeyInfo(CType(publicKey, ReadOnlySpan(Of Byte)), read)
+                ecKey.ImportSubjectPublicKeyInfo(publicKey, read)
                 ' Everything before the last dot is the signed head, the same string Sign built.
                 Dim head = Encoding.ASCII.GetBytes(token.Substring(0, token.LastIndexOf("."c)))
                 If Not ecKey.VerifyData(head, B64.Dec(p(3)), HashAlgorithmName.SHA256, DSASignatureFormat.Rfc3279DerSequence) _
