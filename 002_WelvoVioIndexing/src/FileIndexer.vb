@@ -75,7 +75,7 @@ Public Class FileIndexer
     ' Erkennt verschluesselte Pakete an der Meldung oder am Typnamen der Exception
     Private Shared Function IsEncryptedPackage(ex As Exception) As Boolean
         Dim msg = ex.Message
-        ' Any message containing "password" counts as encrypted, which gives SuccessfulCatalog
+        ' Any message containing "password" counts as encrypted, which gives NameOnly
         ' instead of Error.
         Return msg.Contains("Encrypted packages are not supported", StringComparison.OrdinalIgnoreCase) OrElse
                msg.Contains("password", StringComparison.OrdinalIgnoreCase) OrElse
@@ -116,7 +116,7 @@ Public Class FileIndexer
             .Path = info.FullName,
             .Size = info.Length,
             .ModifiedUtc = info.LastWriteTimeUtc,
-            .Status = IndexStatus.SuccessfulCatalog
+            .Status = IndexStatus.NameOnly
         }
 
         ' The settings are read once, so the size and text limits in this call come from one
@@ -145,7 +145,7 @@ Public Class FileIndexer
                 Try
                     Dim result = Await LoggedOnUser.RunAsAsync(token, Function() extractor.ExtractAsync(info.FullName, extractCtx))
                     If result IsNot Nothing Then
-                        rec.Status = IndexStatus.Indexed
+                        rec.Status = IndexStatus.Ok
                         rec.OcrUsed = result.OcrUsed
                         rec.Chunks = TextChunker.Split(result.Text, 50000)
                     End If
@@ -159,12 +159,12 @@ Public Class FileIndexer
                     rec.Status = IndexStatus.Error
                     rec.ErrorMessage = String.Format("Zeitlimit von {0:0} min ueberschritten", ExtractionTimeout.TotalMinutes)
                 Catch ex As NoTextAvailableException
-                    rec.Status = IndexStatus.SuccessfulCatalog
+                    rec.Status = IndexStatus.NameOnly
                     rec.ErrorMessage = ex.Message
                     _log.LogDebug("Nur Dateiname fuer {Path}: {Message}", path, ex.Message)
                 Catch ex As Exception When IsEncryptedPackage(ex)
                     ' Kennwortgeschuetzte Datei: nur ueber den Namen auffindbar, kein Fehler
-                    rec.Status = IndexStatus.SuccessfulCatalog
+                    rec.Status = IndexStatus.NameOnly
                     rec.ErrorMessage = "Datei ist kennwortgeschuetzt"
                 Catch ex As Exception When Not TypeOf ex Is OperationCanceledException
                     ' Sonstiger Fehler: protokollieren

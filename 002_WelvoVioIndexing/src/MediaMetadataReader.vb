@@ -30,7 +30,7 @@ Public NotInheritable Class MediaMetadataReader
     ''' Nothing, wenn die Datei keine Mediendatei ist oder weder Zeit noch
     ''' Position enthaelt.</summary>
     Public Shared Function Read(path As String) As MediaInfo
-        Dim ext = IO.Path.GetExtension(path)
+        Dim ext = System.IO.Path.GetExtension(path)
         ' Non-media extensions return Nothing before the file is opened.
         If Not MediaTypes.IsMedia(ext) Then Return Nothing
 
@@ -106,7 +106,7 @@ Public NotInheritable Class MediaMetadataReader
             ' caller.
             Try
                 ParseIso6709(info, FindXyzAtom(path))
-            Catch ex As IO.IOException
+            Catch ex As System.IO.IOException
             End Try
         End If
 
@@ -153,7 +153,7 @@ Public NotInheritable Class MediaMetadataReader
     ''' Ebene direkt auf der Platte durch, liest die moov-Box (hoechstens
     ''' 16 MB) in einen Puffer und durchsucht diesen.</summary>
     Public Shared Function FindXyzAtom(path As String) As String
-        Using fs As New IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read Or IO.FileShare.Write Or IO.FileShare.Delete)
+        Using fs As New System.IO.FileStream(path, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read Or System.IO.FileShare.Write Or System.IO.FileShare.Delete)
             Dim head(15) As Byte
             Dim pos As Long = 0
             ' Each top-level box header is a 32-bit big-endian size followed by a 4-character
