@@ -147,7 +147,7 @@ Partial Public Class Application
     Private Sub CheckLicenseAtStart()
         Dim status = AppHost.License.Evaluate()
         Select Case status.State
-            Case LicenseState.Expired, LicenseState.InvalidSignature, LicenseState.WrongProduct
+            Case LicenseState.Expired, LicenseState.Invalid, LicenseState.WrongDevice
                 ShowBalloon(LicenseGuard.Describe(status) & ".", Forms.ToolTipIcon.Warning,
                             Sub() ShowLicense())
             Case LicenseState.Valid

@@ -41,6 +41,19 @@ Partial Public Class FolderWizard
     Private Shared Function SHGetKnownFolderPath(<MarshalAs(UnmanagedType.LPStruct)> id As Guid, flags As UInteger, token As IntPtr, ByRef path As IntPtr) As Integer
     End Function
 
+    ''' <summary>Der Downloads-Ordner des Benutzers (FOLDERID_Downloads); Nothing, wenn die Shell
+    ''' ihn nicht liefert.</summary>
+    Private Shared Function DownloadsFolder() As String
+        Dim path As IntPtr
+        Try
+            Return If(SHGetKnownFolderPath(New Guid("374DE290-123F-4565-9164-39C4925E467B"), 0, IntPtr.Zero, path) = 0,
+                      Marshal.PtrToStringUni(path), Nothing)
+        Finally
+            ' The shell allocates the string even on failure; freeing IntPtr.Zero does nothing.
+            Marshal.FreeCoTaskMem(path)
+        End Try
+    End Function
+
     Private Enum WizardStep
         Welcome
         Folders

@@ -67,9 +67,9 @@ Partial Public Class LicenseWindow
         NameText.Visibility = If(name Is Nothing, Visibility.Collapsed, Visibility.Visible)
 
         OrderButton.ToolTip = $"Öffnet eine vorbereitete E-Mail an {_guard.Provider.Email}. Gesendet wird erst, wenn Sie dort auf Senden klicken."
-        TrialButton.Visibility = If(status.State = LicenseState.Inactive, Visibility.Visible, Visibility.Collapsed)
-        ' Renew is offered when a licence ID is stored or the state is Offline.
-        RefreshButton.Visibility = If(_guard.HasLicenseId() OrElse status.State = LicenseState.Offline,
+        TrialButton.Visibility = If(status.State = LicenseState.None, Visibility.Visible, Visibility.Collapsed)
+        ' Renew is offered when a licence ID is stored or the state is ClockTampered.
+        RefreshButton.Visibility = If(_guard.HasLicenseId() OrElse status.State = LicenseState.ClockTampered,
                                       Visibility.Visible, Visibility.Collapsed)
 
         CloseButton.Appearance = If(status.CanSearch, ControlAppearance.Primary, ControlAppearance.Secondary)

@@ -138,6 +138,19 @@ Public Class PreviewHandlerHost
                 .cbSize = _s.Length, .grfMode = 0}
         End Sub
         ''' <summary>
+        ''' Read and Seek work on the wrapped stream. The byte count and the new position are
+        ''' written only where the caller passed a pointer for them.
+        ''' </summary>
+        Public Sub [Read](pv As Byte(), cb As Integer, pcbRead As IntPtr) Implements Runtime.InteropServices.ComTypes.IStream.Read
+            Dim count = _s.Read(pv, 0, cb)
+            If pcbRead <> IntPtr.Zero Then Marshal.WriteInt32(pcbRead, count)
+        End Sub
+        Public Sub [Seek](dlibMove As Long, dwOrigin As Integer, plibNewPosition As IntPtr) Implements Runtime.InteropServices.ComTypes.IStream.Seek
+            ' STREAM_SEEK_SET, _CUR and _END have the values of SeekOrigin.Begin, Current and End.
+            Dim position = _s.Seek(dlibMove, CType(dwOrigin, IO.SeekOrigin))
+            If plibNewPosition <> IntPtr.Zero Then Marshal.WriteInt64(plibNewPosition, position)
+        End Sub
+        ''' <summary>
         ''' Write and SetSize throw because the preview stream is read-only.
         ''' </summary>
         Public Sub [Write](pv As Byte(), cb As Integer, pcbWritten As IntPtr) Implements Runtime.InteropServices.ComTypes.IStream.Write
@@ -257,7 +270,7 @@ Public Class PreviewHandlerHost
             ' reads the settled ActualWidth and ActualHeight, which may still be zero or outdated
             ' at this point.
             Dispatcher.BeginInvoke(DispatcherPriority.Background,
-                                   New VoidAction(Sub()
+                                   New Action(Sub()
                                                       ' Open or Unload may have run before this queued
                                                       ' call executes; the reference check skips a stale
                                                       ' handler instead of resizing a released one.

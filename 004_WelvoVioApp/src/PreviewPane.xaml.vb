@@ -478,7 +478,7 @@ Partial Public Class PreviewPane
                 Case PreviewMode.AllOnMap
                     Await ShowMapAsync(Nothing, version)
                 Case PreviewMode.None
-                    ShowMessage(If(hit.Status = IndexStatus.FileNameOnly,
+                    ShowMessage(If(hit.Status = IndexStatus.NameOnly,
                                    "Für diesen Dateityp gibt es keine Vorschau. Die Datei wurde nur über ihren Namen indexiert.",
                                    "Für diesen Dateityp gibt es keine Vorschau."))
                 Case PreviewMode.Windows

@@ -74,7 +74,7 @@ Public Class ResultItem
             If Hit.ContentRank > 0 Then bits.Add("Inhalt")
             If Hit.OcrUsed Then bits.Add("OCR")
             If Hit.Status = IndexStatus.NameOnly Then bits.Add("nur Name indexiert")
-            If Hit.Status = IndexStatus.ReadError Then bits.Add("Lesefehler")
+            If Hit.Status = IndexStatus.Error Then bits.Add("Lesefehler")
             ' With no badges, this returns an empty string.
             Return String.Join(" · ", bits)
         End Get

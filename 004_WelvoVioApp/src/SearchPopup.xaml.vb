@@ -63,10 +63,10 @@ Partial Public Class SearchPopup : Inherits Window
     Public Sub New()
         InitializeComponent()
 
-        ' Das Popup lebt dauerhaft als verstecktes Fenster. Es darf nie
-        ' als MainWindow gelten – sonst beendet WPF (ShutdownMode=
-        ' OnMainWindowClose) die App, sobald Einstellungen geschlossen
-        ' oder die App wegen eines ganz anderen Fensters nachgestupst wird.
+        ' Das Popup lebt dauerhaft als verstecktes Fenster und soll nie
+        ' als MainWindow gelten. Die App endet nur über »Beenden«
+        ' (ShutdownMode=OnExplicitShutdown in Application.xaml), nicht
+        ' mit dem Schließen irgendeines Fensters.
         If Application.Current?.MainWindow Is Me Then
             Application.Current.MainWindow = Nothing
         End If

@@ -62,6 +62,25 @@ Public NotInheritable Class ShellHelper
         Return info.szTypeName
     End Function
 
+    ''' <summary>Liefert das Shell-Symbol einer Endung als WPF-Bild.</summary>
+    Public Shared Function GetIcon(extension As String) As ImageSource
+        Dim ext = If(String.IsNullOrEmpty(extension), ".", extension)
+        Dim cached As ImageSource = Nothing
+        If IconCache.TryGetValue(ext, cached) Then Return cached
+
+        Dim info As New SHFILEINFO()
+        SHGetFileInfo("x" & ext, FILE_ATTRIBUTE_NORMAL, info, CUInt(Marshal.SizeOf(info)), SHGFI_ICON Or SHGFI_LARGEICON Or SHGFI_USEFILEATTRIBUTES)
+        Dim icon As ImageSource = Nothing
+        If info.hIcon <> IntPtr.Zero Then
+            ' The icon is copied into a frozen bitmap, so the native handle can be released at once.
+            icon = Interop.Imaging.CreateBitmapSourceFromHIcon(info.hIcon, Int32Rect.Empty, Imaging.BitmapSizeOptions.FromEmptyOptions())
+            icon.Freeze()
+            DestroyIcon(info.hIcon)
+        End If
+        IconCache(ext) = icon
+        Return icon
+    End Function
+
     ''' <summary>Startet die Datei mit dem Windows-Standardprogramm.</summary>
     Public Shared Sub OpenFile(path As String)
         Try
