@@ -109,14 +109,12 @@ Public Class PlainTextExtractor
         If n >= 3 AndAlso sniff(0) = &HEF AndAlso sniff(1) = &HBB AndAlso sniff(2) = &HBF Then Return New UTF8Encoding(True)
         If n >= 2 AndAlso sniff(0) = &HFF AndAlso sniff(1) = &HFE Then Return Encoding.Unicode
         If n >= 2 AndAlso sniff(0) = &HFE AndAlso sniff(1) = &HFF Then Return Encoding.BigEndianUnicode
-        ' When the 64 KiB buffer is full, the file may continue past it, so the last 4 bytes are
-        ' left out of the check. A multi-byte UTF-8 sequence cut at the buffer edge would
-        ' otherwise fail strict decoding. For example, 65536 bytes read means only the first 65532
-        ' are validated.
-        Dim validLen = If(n = sniff.Length, n - 4, n)
+        ' When the 64 KiB buffer is full, the file may continue past it, so the decoder is not
+        ' flushed: a multi-byte UTF-8 sequence cut at the buffer edge would otherwise fail strict
+        ' decoding.
         Try
             Dim strict As New UTF8Encoding(False, True)
-            strict.GetString(sniff, 0, Math.Max(0, validLen))
+            strict.GetDecoder().GetCharCount(sniff, 0, n, n < sniff.Length)
             Return New UTF8Encoding(False)
         Catch ex As DecoderFallbackException
             ' Bytes that are not valid UTF-8 fall back to Windows-1252, which maps nearly every

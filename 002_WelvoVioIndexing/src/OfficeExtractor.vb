@@ -46,7 +46,7 @@ Public Class OfficeExtractor
                         End Function, ctx.CancellationToken)
     End Function
 
-    ''' <summary>Streams the document body: one line per paragraph.</summary>
+    ''' <summary>Streams the document body: one line per paragraph or line break.</summary>
     Private Shared Sub ReadWordPart(part As OpenXmlPart, collector As TextCollector, ct As CancellationToken)
         Using r = OpenXmlReader.Create(part)
             While Not collector.IsFull AndAlso r.Read()
@@ -54,6 +54,8 @@ Public Class OfficeExtractor
                     collector.Append(r.GetText())
                 ElseIf r.IsStartElement AndAlso r.ElementType Is GetType(W.TabChar) Then
                     collector.Append(vbTab)
+                ElseIf r.IsStartElement AndAlso (r.ElementType Is GetType(W.Break) OrElse r.ElementType Is GetType(W.CarriageReturn)) Then
+                    collector.Append(vbLf)
                 ElseIf r.IsEndElement AndAlso r.ElementType Is GetType(W.Paragraph) Then
                     collector.Append(vbLf)
                     ct.ThrowIfCancellationRequested()

@@ -46,10 +46,15 @@ Public Class OpenDocumentExtractor
                     End If
                     Select Case reader.LocalName
                         Case "p", "h"
+                            ' A paragraph inside another (note body, comment, text box) starts its own line.
+                            If inParagraph > 0 Then collector.Append(vbLf)
                             If Not reader.IsEmptyElement Then inParagraph += 1
+                        Case "note", "annotation"
+                            ' Keeps the note citation or comment apart from the word before it.
+                            collector.Append(" ")
                         Case "s"
                             collector.Append(New String(" "c, OpenDocumentPackage.Number(reader, "c", 100)))
-                        Case "tab"
+                        Case "tab", "tab-stop"
                             collector.Append(vbTab)
                         Case "line-break"
                             collector.Append(vbLf)

@@ -525,7 +525,7 @@ Partial Public Class ResultsWindow
     Private Sub SaveSortSetting()
         Try
             Using key = Registry.CurrentUser.CreateSubKey(SortRegKey)
-                ' Stored as "Field,direction", e.g. "ModifiedAt,desc", which is the format
+                ' Stored as "Field,direction", e.g. "Date,desc", which is the format
                 ' LoadSortSetting reads.
                 key.SetValue("ResultSort", $"{_sortField},{If(_sortDescending, "desc", "asc")}")
             End Using

@@ -33,13 +33,16 @@ Public Class ExtractorTests
         Return (Await extractor.ExtractAsync(Path.Combine(_dir, name), Ctx())).Text
     End Function
 
+    ''' <summary>Bei 65529 Zeichen davor beginnt das "ü" im letzten Byte vor Byte 65532 und endet danach.</summary>
     <Theory>
-    <InlineData(65001)>
-    <InlineData(1252)>
-    Public Async Function PlainText_DetectsEncoding(codePage As Integer) As Task
+    <InlineData(65001, 0)>
+    <InlineData(1252, 0)>
+    <InlineData(65001, 65529)>
+    Public Async Function PlainText_DetectsEncoding(codePage As Integer, padding As Integer) As Task
         Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
-        File.WriteAllBytes(Path.Combine(_dir, "notiz.txt"), Encoding.GetEncoding(codePage).GetBytes("Grüße aus Köln"))
-        Assert.Equal("Grüße aus Köln", Await ExtractAsync(New PlainTextExtractor(), "notiz.txt"))
+        Dim text = New String("a"c, padding) & "Grüße aus Köln"
+        File.WriteAllBytes(Path.Combine(_dir, "notiz.txt"), Encoding.GetEncoding(codePage).GetBytes(text))
+        Assert.Equal(text, Await ExtractAsync(New PlainTextExtractor(), "notiz.txt"))
     End Function
 
     <Fact>
@@ -60,7 +63,7 @@ Public Class ExtractorTests
     End Function
 
     <Theory>
-    <InlineData("bericht.docx", "Quartalsbericht")>
+    <InlineData("bericht.docx", "Quartalsbericht" & vbLf & "4711")>
     <InlineData("tabelle.xlsx", "Umsatz" & vbTab & "4711")>
     <InlineData("folien.pptx", "Quartalsbericht")>
     Public Async Function Office_ReadsWordExcelPowerPoint(name As String, expected As String) As Task
@@ -68,7 +71,7 @@ Public Class ExtractorTests
         Select Case Path.GetExtension(name)
             Case ".docx"
                 Using doc = WordprocessingDocument.Create(file, WordprocessingDocumentType.Document)
-                    doc.AddMainDocumentPart().Document = New W.Document(New W.Body(New W.Paragraph(New W.Run(New W.Text("Quartalsbericht")))))
+                    doc.AddMainDocumentPart().Document = New W.Document(New W.Body(New W.Paragraph(New W.Run(New W.Text("Quartalsbericht"), New W.Break(), New W.Text("4711")))))
                 End Using
             Case ".xlsx"
                 Using doc = SpreadsheetDocument.Create(file, SpreadsheetDocumentType.Workbook)
@@ -97,7 +100,9 @@ Public Class ExtractorTests
     <InlineData("brief.odt", "<office:text><text:tracked-changes><text:p>Geloescht</text:p></text:tracked-changes><text:p>Hallo<text:s text:c=""2""/>Welt</text:p></office:text>")>
     <InlineData("tabelle.ods", "<office:spreadsheet><table:table table:name=""T""><table:table-row><table:table-cell><text:p>Hallo  Welt</text:p></table:table-cell></table:table-row></table:table></office:spreadsheet>")>
     <InlineData("folien.odp", "<office:presentation><draw:page><draw:frame><draw:text-box><text:p>Hallo  Welt</text:p></draw:text-box></draw:frame></draw:page></office:presentation>")>
-    Public Async Function OpenDocument_ReadsBodyOnly(name As String, body As String) As Task
+    <InlineData("brief.sxw", "<text:p>Hallo<text:tab-stop/>Welt</text:p>", "Hallo" & vbTab & "Welt" & vbLf)>
+    <InlineData("fussnote.odt", "<office:text><text:p>Hallo<text:note><text:note-citation>1</text:note-citation><text:note-body><text:p>Welt</text:p></text:note-body></text:note></text:p></office:text>", "Hallo 1" & vbLf & "Welt" & vbLf & vbLf)>
+    Public Async Function OpenDocument_ReadsBodyOnly(name As String, body As String, Optional expected As String = "Hallo  Welt" & vbLf) As Task
         Dim xml = "<office:document-content xmlns:office=""urn:oasis:names:tc:opendocument:xmlns:office:1.0"" " &
                   "xmlns:text=""urn:oasis:names:tc:opendocument:xmlns:text:1.0"" xmlns:table=""urn:oasis:names:tc:opendocument:xmlns:table:1.0"" " &
                   "xmlns:draw=""urn:oasis:names:tc:opendocument:xmlns:drawing:1.0"">" &
@@ -107,7 +112,7 @@ Public Class ExtractorTests
                 w.Write(xml)
             End Using
         End Using
-        Assert.Equal("Hallo  Welt" & vbLf, Await ExtractAsync(New OpenDocumentExtractor(), name))
+        Assert.Equal(expected, Await ExtractAsync(New OpenDocumentExtractor(), name))
     End Function
 
     <Fact>
