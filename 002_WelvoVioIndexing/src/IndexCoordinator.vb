@@ -386,8 +386,9 @@ Public Class IndexCoordinator
         ' stops before any file access.
         If Not EnsureNetworkAccess(rs) Then Return ' auf Netz, Schutz vor Anmeldelockouts
         If Not ProbeRoot(rs) Then Return
+        Dim fsw As FileSystemWatcher = Nothing
         Try
-            Dim fsw = New FileSystemWatcher With {
+            fsw = New FileSystemWatcher With {
                 .IncludeSubdirectories = True,
                 .InternalBufferSize = 65536,
                 .NotifyFilter = NotifyFilters.FileName Or NotifyFilters.DirectoryName Or
@@ -412,6 +413,7 @@ Public Class IndexCoordinator
             ' maintenance loop tries again.
             rs.Watcher = fsw
         Catch ex As Exception
+            fsw?.Dispose()
             _log.LogWarning("Ueberwachung fuer {Root} konnte nicht gestartet werden: {Msg}", rs.Path, ex.Message)
         End Try
     End Sub

@@ -54,10 +54,12 @@ Public Class ReverseGeocoder
         Dim best As GeoPlace = Nothing
         Dim bestDist As Double = Double.MaxValue
 
-        ' Ring fuer Ring um die Zelle des Punkts suchen, hoechstens zwei
-        ' Zellen weit; liegt der beste Treffer schon innerhalb des
-        ' abgesuchten Radius, wird nicht weiter gesucht.
-        For ring = 0 To 2
+        ' Ring fuer Ring um die Zelle des Punkts suchen, so viele Zellen weit,
+        ' wie MaxDistanceKm auf dieser Breite Laengengrade umfasst; liegt der
+        ' beste Treffer schon innerhalb des abgesuchten Radius, wird nicht
+        ' weiter gesucht.
+        Dim cellKm = 111.0 * Math.Max(0.1, Math.Cos(lat * Math.PI / 180))
+        For ring = 0 To CInt(Math.Ceiling(MaxDistanceKm / cellKm))
             For dLat = -ring To ring
                 For dLon = -ring To ring
                     ' Only cells on the border of the ring are visited; the inner cells were
@@ -75,7 +77,7 @@ Public Class ReverseGeocoder
                 Next
             Next
             ' Radius, den die bisher abgesuchten Ringe abdecken
-            Dim ringKm = ring * 111.0 * Math.Max(0.1, Math.Cos(lat * Math.PI / 180))
+            Dim ringKm = ring * cellKm
             If best IsNot Nothing AndAlso bestDist <= ringKm Then Exit For
         Next
 

@@ -104,6 +104,10 @@ Public Class MediaGeoTests
         Assert.Equal("München, Bayern, Deutschland", geocoder.Lookup(info.Latitude.Value, info.Longitude.Value).DisplayName)
         ' Mitten im Atlantik liegt kein Ort naeher als MaxDistanceKm.
         Assert.Null(geocoder.Lookup(40, -30))
+        ' Auf 60° Breite misst ein Laengengrad nur rund 55 km: der Ort drei Zellen westlich liegt 137 km entfernt.
+        Dim north As New ReverseGeocoder({New GeoPlace With {.Name = "Nord", .Latitude = 60.5, .Longitude = 7.5, .CountryCode = "NO", .Admin1Code = "NO.1"}},
+                                         New Dictionary(Of String, GeoRegion), "test")
+        Assert.Equal("Nord", north.Lookup(60.5, 10.01)?.Place.Name)
     End Sub
 
     ''' <summary>JPEG mit EXIF (TIFF little-endian): Aufnahmezeit und GPS N 48° 8' 15", E 11° 34' 30".</summary>
