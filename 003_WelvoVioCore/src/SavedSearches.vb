@@ -4,10 +4,11 @@ Public Module SavedSearches
     Private ReadOnly OptionsIndented As New JsonSerializerOptions With {.WriteIndented = True}
 
     ''' <summary>
-    ''' A missing file, or any failure reading or parsing it, gives a new empty list instead of an
-    ''' exception.
+    ''' A missing file gives a new empty list. Any failure reading or parsing it gives one too,
+    ''' unless throwOnError is set: Save and Delete then keep the other entries instead of
+    ''' overwriting them.
     ''' </summary>
-    Function Load() As List(Of SavedSearch)
+    Function Load(Optional throwOnError As Boolean = False) As List(Of SavedSearch)
         Try
             If Not IO.File.Exists(Paths.SavedSearches) Then Return New List(Of SavedSearch)
             Return JsonSerializer.Deserialize(Of List(Of SavedSearch))(
@@ -15,6 +16,7 @@ Public Module SavedSearches
         Catch ex As Exception
             Dim missing = TryCast(ex, IO.FileNotFoundException)
             If missing?.FileName <> Paths.SavedSearches AndAlso Not Ignore(ex) Then Theo.Error(ex)
+            If throwOnError Then Throw
 
             Return New List(Of SavedSearch)
         End Try
@@ -26,7 +28,7 @@ Public Module SavedSearches
             IO.Directory.CreateDirectory(Paths.Settings)
             IO.File.WriteAllText(Paths.SavedSearches, JsonSerializer.Serialize(list, OptionsIndented))
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -35,7 +37,7 @@ Public Module SavedSearches
     ''' or appends the item when no entry matches.
     ''' </summary>
     Sub Save(item As SavedSearch)
-        Dim list = Load()
+        Dim list = Load(True)
         Dim index = SearchScopes.KeyIndex(list, item.Key)
         If index >= 0 Then list(index) = item Else list.Add(item)
         Save(list)
@@ -45,7 +47,7 @@ Public Module SavedSearches
     ''' An unknown key writes nothing, so the file stays untouched.
     ''' </summary>
     Sub Delete(key As Integer)
-        Dim list = Load()
+        Dim list = Load(True)
         Dim index = SearchScopes.KeyIndex(list, key)
         If index >= 0 Then
             list.RemoveAt(index)

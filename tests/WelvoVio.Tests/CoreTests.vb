@@ -95,6 +95,10 @@ Public Class SavedSearchesTests
             SavedSearches.Delete(1)
             SavedSearches.Delete(9)
             Assert.Equal({2}, keys())
+            ' Eine unlesbare Datei wird nicht mit dem neuen Eintrag allein ueberschrieben.
+            File.WriteAllText(Paths.SavedSearches, "[ kaputt")
+            Assert.ThrowsAny(Of JsonException)(Sub() SavedSearches.Save(New SavedSearch With {.Key = 3}))
+            Assert.Equal("[ kaputt", File.ReadAllText(Paths.SavedSearches))
         Finally
             Environment.SetEnvironmentVariable("WELVOVIO_HOME", old)
             If Directory.Exists(home) Then Directory.Delete(home, True)
