@@ -225,8 +225,9 @@ Public Class PreviewHandlerHost
             errorText = "Für diesen Dateityp ist keine Windows-Vorschau installiert."
             Return False
         End If
+        Dim handler As Object = Nothing
         Try
-            Dim handler As Object = CreateHandler(clsid.Value)
+            handler = CreateHandler(clsid.Value)
 
             ' Handler EINMAL fuer alle Initialisierungspfade typisieren; die
             ' COM-Interfaces sind als [ComImport] wie IPreviewHandler
@@ -291,7 +292,8 @@ Public Class PreviewHandlerHost
         Catch ex As Exception
             errorText = "Windows-Vorschau fehlgeschlagen: " & ex.Message
             ' Releases whatever was created before the failure, including an already opened
-            ' stream.
+            ' stream and a handler whose initialization failed before it was stored.
+            If handler IsNot Nothing AndAlso _handler Is Nothing Then Marshal.FinalReleaseComObject(handler)
             Unload()
             Return False
         End Try

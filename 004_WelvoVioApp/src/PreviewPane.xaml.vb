@@ -466,6 +466,8 @@ Partial Public Class PreviewPane
         ' Only the all-files map can be shown without a selected file.
         If _hit Is Nothing AndAlso mode <> PreviewMode.AllOnMap Then Return
         Dim hit = _hit
+        ' Every mode change is a new load, so a slower load of the previous mode is dropped.
+        _version += 1
         Dim version = _version
         HitCounter.Text = ""
         Busy.Visibility = Visibility.Visible
@@ -518,7 +520,11 @@ Partial Public Class PreviewPane
                                          ' Freeze lets the bitmap built on the worker thread be
                                          ' used on the UI thread.
                                          img.CacheOption = BitmapCacheOption.OnLoad
-                                         img.DecodePixelWidth = MaxMapPoints
+                                         ' Only wider images are decoded smaller; a narrower one keeps its own size.
+                                         Using fs = File.OpenRead(filePath)
+                                             Dim width = BitmapDecoder.Create(fs, BitmapCreateOptions.DelayCreation, BitmapCacheOption.None).Frames(0).PixelWidth
+                                             If width > MaxMapPoints Then img.DecodePixelWidth = MaxMapPoints
+                                         End Using
                                          img.UriSource = New Uri(filePath)
                                          img.EndInit()
                                          img.Freeze()

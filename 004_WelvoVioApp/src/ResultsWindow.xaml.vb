@@ -613,6 +613,8 @@ Partial Public Class ResultsWindow
                 FilterInfo.Text = $"Umkreis {query2.RadiusKm:0.#} km um {loc(0).DisplayName}" &
                     If(query2.DateFrom IsNot Nothing OrElse query2.DateTo IsNot Nothing,
                        $" · Zeitraum {query2.DateFrom:dd.MM.yyyy} – {query2.DateTo:dd.MM.yyyy}", "")
+            Else
+                FilterInfo.Text = ""
             End If
 
             Dim hits = Await AppHost.Search.SearchAsync(query2)
@@ -634,7 +636,7 @@ Partial Public Class ResultsWindow
             End If
         Catch ex As Exception
             AppHost.Log.LogError(ex, "Suche fehlgeschlagen: {Query}", query)
-            CountText.Text = "Suche fehlgeschlagen: " & ex.Message
+            If version = _searchVersion Then CountText.Text = "Suche fehlgeschlagen: " & ex.Message
         End Try
     End Sub
 

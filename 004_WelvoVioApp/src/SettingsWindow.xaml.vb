@@ -117,6 +117,8 @@ Partial Public Class SettingsWindow
             Sub()
                 Dim e = TryCast(CredentialList.SelectedItem, CredentialEntry)
                 If e IsNot Nothing Then _credentials.Remove(e)
+                ' Removing the entry that is open in the form also drops its edit.
+                If e IsNot Nothing AndAlso e Is _editingCredential Then CredentialPanel.Visibility = Visibility.Collapsed
             End Sub
         AddHandler CredOkButton.Click, Sub() ApplyCredential()
         AddHandler CredModeUser.Checked, Sub() UpdateCredentialMode()
