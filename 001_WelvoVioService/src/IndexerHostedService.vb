@@ -98,6 +98,7 @@ Public Class IndexerHostedService
 
         If _coordinator IsNot Nothing Then
             Await _coordinator.StopAsync()
+            _coordinator.Dispose()
         End If
 
         Await MyBase.StopAsync(cancellationToken)
