@@ -15,7 +15,7 @@ Public Module SavedSearches
                 IO.File.ReadAllText(Paths.SavedSearches))
         Catch ex As Exception
             Dim missing = TryCast(ex, IO.FileNotFoundException)
-            If missing?.FileName <> Paths.SavedSearches AndAlso Not Ignore(ex) Then Theo.Error(ex)
+            If missing?.FileName <> Paths.SavedSearches AndAlso Not Ignore(ex) Then ErrorLog.Error(ex)
             If throwOnError Then Throw
 
             Return New List(Of SavedSearch)
