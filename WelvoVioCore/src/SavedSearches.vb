@@ -38,7 +38,7 @@ Public Module SavedSearches
     ''' </summary>
     Sub Save(item As SavedSearch)
         Dim list = Load(True)
-        Dim index = SearchScopes.KeyIndex(list, item.Key)
+        Dim index = SavedSearchList.KeyIndex(list, item.Key)
         If index >= 0 Then list(index) = item Else list.Add(item)
         Save(list)
     End Sub
@@ -48,7 +48,7 @@ Public Module SavedSearches
     ''' </summary>
     Sub Delete(key As Integer)
         Dim list = Load(True)
-        Dim index = SearchScopes.KeyIndex(list, key)
+        Dim index = SavedSearchList.KeyIndex(list, key)
         If index >= 0 Then
             list.RemoveAt(index)
             Save(list)
