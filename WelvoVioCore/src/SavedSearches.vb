@@ -23,13 +23,9 @@ Public Module SavedSearches
     End Function
 
     Private Sub Save(list As List(Of SavedSearch))
-        Try
-            If list Is Nothing Then Exit Sub
-            IO.Directory.CreateDirectory(Paths.Settings)
-            IO.File.WriteAllText(Paths.SavedSearches, JsonSerializer.Serialize(list, OptionsIndented))
-        Catch ex As Exception
-            Throw
-        End Try
+        If list Is Nothing Then Exit Sub
+        IO.Directory.CreateDirectory(Paths.Settings)
+        IO.File.WriteAllText(Paths.SavedSearches, JsonSerializer.Serialize(list, OptionsIndented))
     End Sub
 
     ''' <summary>
