@@ -304,8 +304,7 @@ Public Class IndexRepository
     Public Async Function CountWordCheckAsync(Optional ct As Threading.CancellationToken = Nothing) As Task(Of Long)
         Using cn = Await _db.DataSource.OpenConnectionAsync(ct)
             Using cmd = New NpgsqlCommand("SELECT count(*) FROM word_check", cn)
-                Dim r = Await cmd.ExecuteScalarAsync(ct)
-                Return CLng(r)
+                Return CLng(Await cmd.ExecuteScalarAsync(ct))
             End Using
         End Using
     End Function
@@ -335,8 +334,7 @@ Public Class IndexRepository
     Public Async Function CountFilesAsync(Optional ct As Threading.CancellationToken = Nothing) As Task(Of Long)
         Using cn = Await _db.DataSource.OpenConnectionAsync(ct)
             Using cmd = New NpgsqlCommand("SELECT count(*) FROM files", cn)
-                Dim r = Await cmd.ExecuteScalarAsync(ct)
-                Return CLng(r)
+                Return CLng(Await cmd.ExecuteScalarAsync(ct))
             End Using
         End Using
     End Function
