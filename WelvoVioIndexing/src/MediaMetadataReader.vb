@@ -74,11 +74,11 @@ Public NotInheritable Class MediaMetadataReader
             ' is still missing.
             For Each movie In directories.OfType(Of QuickTimeMetadataHeaderDirectory)()
                 If Not info.HasLocation Then
-                    ParseIso6709(info, movie.GetString(14)) ' Location (ISO 6709)
+                    ParseIso6709(info, movie.GetString(QuickTimeMetadataHeaderDirectory.TagGpsLocation)) ' Location (ISO 6709)
                 End If
                 If Not info.TakenAtUtc.HasValue Then
                     Dim dto As DateTimeOffset
-                    Dim creation = movie.GetString(7) ' Creation Date
+                    Dim creation = movie.GetString(QuickTimeMetadataHeaderDirectory.TagCreationDate) ' Creation Date
                     If creation IsNot Nothing AndAlso
                        DateTimeOffset.TryParse(creation, CultureInfo.InvariantCulture, DateTimeStyles.None, dto) Then
                         SetTime(info, dto.UtcDateTime)
@@ -91,7 +91,7 @@ Public NotInheritable Class MediaMetadataReader
             If Not info.TakenAtUtc.HasValue Then
                 For Each hdr In directories.OfType(Of QuickTimeMovieHeaderDirectory)()
                     Dim utc As Date
-                    If hdr.TryGetDateTime(3, utc) Then ' Created
+                    If hdr.TryGetDateTime(QuickTimeMovieHeaderDirectory.TagCreated, utc) Then ' Created
                         SetTime(info, DateTime.SpecifyKind(utc, DateTimeKind.Utc))
                         Exit For
                     End If
