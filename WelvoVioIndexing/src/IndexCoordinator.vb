@@ -270,7 +270,7 @@ Public Class IndexCoordinator
                 Return False
             End If
             Dim res = NetworkShare.Connect(share, cred.Username, password)
-            If res = 1219 Then ' erneuter Versuch mit frischer Verbindung
+            If res = NetworkShare.ERROR_SESSION_CREDENTIAL_CONFLICT Then ' erneuter Versuch mit frischer Verbindung
                 NetworkShare.Disconnect(share)
                 res = NetworkShare.Connect(share, cred.Username, password)
             End If
@@ -283,7 +283,7 @@ Public Class IndexCoordinator
             End If
             ' Only these two results are remembered as refused. Any other failure is tried
             ' again on the next check.
-            If res = 5 OrElse res = 1326 Then
+            If res = NetworkShare.ERROR_ACCESS_DENIED OrElse res = NetworkShare.ERROR_LOGON_FAILURE Then
                 _rejected(share) = key
             End If
             SetUnreachable(rs, $"Anmeldung als '{cred.Username}' fehlgeschlagen: {NetworkShare.ErrorText(res)}")
