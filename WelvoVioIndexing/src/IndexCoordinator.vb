@@ -84,7 +84,7 @@ Public Class IndexCoordinator
     Private ReadOnly _netLock As New Object()
 
     ' statusfortschritt des Woerterverzeichnisses
-    Private _wordProgress As Integer = CleanupBatch
+    Private _wordProgress As Integer = 100
 
     Public Property Geocoder As ReverseGeocoder
         Get
@@ -545,7 +545,7 @@ Public Class IndexCoordinator
         Dim state = If(_cleanupText, ' ein spezieller Text kann die Statuszeile ersetzen
             If(_state.StartsWith("Abgleich"), _state,
              If(q + active > 0, "Indexiert",
-              If(_wordProgress < CleanupBatch, $"Wörterverzeichnis {_wordProgress} %",
+              If(_wordProgress < 100, $"Wörterverzeichnis {_wordProgress} %",
                "Bereit"))))
         Dim s = New IndexerStatus With {
             .State = state,
