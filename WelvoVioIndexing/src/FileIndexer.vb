@@ -99,8 +99,6 @@ Public Class FileIndexer
                 ' Refresh loads the attributes now, under the user's token. Exists, Length and
                 ' LastWriteTimeUtc are read later from this loaded state.
                 fi.Refresh()
-                ' Exists noch unter dem Benutzerkonto ermitteln
-                Dim isPresent = fi.Exists
                 Return fi
             End Function)
 
