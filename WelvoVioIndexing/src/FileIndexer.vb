@@ -145,7 +145,7 @@ Public Class FileIndexer
                     If result IsNot Nothing Then
                         rec.Status = IndexStatus.Ok
                         rec.OcrUsed = result.OcrUsed
-                        rec.Chunks = TextChunker.Split(result.Text, 50000)
+                        rec.Chunks = TextChunker.Split(result.Text, TextChunker.DefaultChunkSize)
                     End If
                 Catch ex As IOException When IsSharingViolation(ex)
                     ' Gesperrt: beim naechsten Durchlauf erneut versuchen
