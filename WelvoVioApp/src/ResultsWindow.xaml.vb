@@ -585,7 +585,7 @@ Partial Public Class ResultsWindow
 
         Dim sw = Stopwatch.StartNew()
         Try
-            Dim query2 = New SearchQuery() With {
+            Dim request = New SearchQuery() With {
                 .Text = query,
                 .Limit = AppHost.Config.MaxResults,
                 .RadiusKm = If(CType(RadiusBox.Value, Double?), 10),
@@ -606,18 +606,18 @@ Partial Public Class ResultsWindow
                     FilterInfo.Text = "Tipp: Ortsname wie »Hamburg«, bei Mehrdeutigkeit mit Land »Paris, Frankreich«."
                     Exit Sub
                 End If
-                query2.Center = loc(0).Place
+                request.Center = loc(0).Place
                 ' "0.#" prints at most one decimal: 10 becomes "10" and 12.5 becomes "12.5", with
                 ' the decimal sign set by the culture. A missing date leaves its side of the range
                 ' blank.
-                FilterInfo.Text = $"Umkreis {query2.RadiusKm:0.#} km um {loc(0).DisplayName}" &
-                    If(query2.DateFrom IsNot Nothing OrElse query2.DateTo IsNot Nothing,
-                       $" · Zeitraum {query2.DateFrom:dd.MM.yyyy} – {query2.DateTo:dd.MM.yyyy}", "")
+                FilterInfo.Text = $"Umkreis {request.RadiusKm:0.#} km um {loc(0).DisplayName}" &
+                    If(request.DateFrom IsNot Nothing OrElse request.DateTo IsNot Nothing,
+                       $" · Zeitraum {request.DateFrom:dd.MM.yyyy} – {request.DateTo:dd.MM.yyyy}", "")
             Else
                 FilterInfo.Text = ""
             End If
 
-            Dim hits = Await AppHost.Search.SearchAsync(query2)
+            Dim hits = Await AppHost.Search.SearchAsync(request)
             If version <> _searchVersion Then Exit Sub   ' zwischenzeitlich neu getippt
             _hits = hits
             ' Suchworte für die Hervorhebung in der Vorschau.
