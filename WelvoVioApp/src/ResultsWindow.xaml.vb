@@ -588,7 +588,7 @@ Partial Public Class ResultsWindow
             Dim request = New SearchQuery() With {
                 .Text = query,
                 .Limit = AppHost.Config.MaxResults,
-                .RadiusKm = If(CType(RadiusBox.Value, Double?), 10),
+                .RadiusKm = If(RadiusBox.Value, 10),
                 .DateFrom = DateFromBox.SelectedDate,
                 .DateTo = DateToBox.SelectedDate
             }
