@@ -57,13 +57,13 @@ Public NotInheritable Class OpenDocumentHtml
         While go
             ' Checked once per node, so the output can pass the limit by one node's text before it
             ' is cut.
-            If _sb.Length > 2000000 Then
+            If _sb.Length > PreviewHtml.MaxPreviewChars Then
                 _sb.Append("<p class=""note"">… Vorschau gekürzt</p>")
                 Return
             End If
             Select Case reader.NodeType
                 Case Xml.XmlNodeType.Element
-                    Dim capped As Boolean = (reader.LocalName = "table-row") AndAlso _tables.Count > 0 AndAlso _tables.Peek().RowsWritten >= 2000
+                    Dim capped As Boolean = (reader.LocalName = "table-row") AndAlso _tables.Count > 0 AndAlso _tables.Peek().RowsWritten >= PreviewHtml.MaxSheetRows
                     ' Of the root's children only the body is entered. Capped rows are skipped
                     ' before OpenElement runs, so they never advance RowNumber.
                     If OpenDocumentPackage.IsSkipped(reader.LocalName) OrElse capped OrElse (reader.Depth = 1 AndAlso reader.LocalName <> "body") Then
@@ -154,7 +154,7 @@ Public NotInheritable Class OpenDocumentHtml
                 For i As Integer = 1 To cell.PendingEmpty
                     _sb.Append("<td></td>")
                 Next
-                Dim columnSpan As Integer = OpenDocumentPackage.Number(reader, "number-columns-spanned", 60)
+                Dim columnSpan As Integer = OpenDocumentPackage.Number(reader, "number-columns-spanned", PreviewHtml.MaxSheetCols)
                 ' Sheets get no colspan because covered cells there still count as empty
                 ' placeholders.
                 _sb.Append("<td").Append(If(columnSpan > 1 AndAlso Not _isSheet, $" colspan=""{columnSpan}""", "")).Append(">"c)
@@ -178,7 +178,7 @@ Public NotInheritable Class OpenDocumentHtml
                 If _isDrawing Then _sb.Append("</div>")
             Case "table", "sub-table"
                 If _tables.Count = 0 Then Return
-                If _tables.Pop().RowsWritten >= 2000 Then _sb.Append("<tr><td colspan=""5"" class=""note"">… weitere Zeilen nicht angezeigt</td></tr>")
+                If _tables.Pop().RowsWritten >= PreviewHtml.MaxSheetRows Then _sb.Append("<tr><td colspan=""5"" class=""note"">… weitere Zeilen nicht angezeigt</td></tr>")
                 _sb.Append("</table>")
             Case "table-row"
                 If _tables.Count = 0 Then Return
@@ -200,7 +200,7 @@ Public NotInheritable Class OpenDocumentHtml
                 ' The content is captured before the closing tag so repeated copies can duplicate
                 ' its markup.
                 Dim content As String = _sb.ToString(cell.CellContentStart, _sb.Length - cell.CellContentStart)
-                If content.Length = 0 OrElse cell.Column >= 60 Then
+                If content.Length = 0 OrElse cell.Column >= PreviewHtml.MaxSheetCols Then
                     ' Empty cells and cells past column 60 are removed and only counted. They are
                     ' written later only if a non-empty cell follows, so trailing empties never
                     ' appear. For example, with cells empty, "x", and empty ×3, the output is
@@ -208,12 +208,12 @@ Public NotInheritable Class OpenDocumentHtml
                     _sb.Length = cell.CellStart
                     ' Covered cells in text documents add no placeholder, because the colspan of
                     ' the covering cell already fills their place.
-                    If name = "table-cell" OrElse _isSheet Then cell.PendingEmpty = Math.Min(cell.PendingEmpty + cell.CellRepeat, 60)
+                    If name = "table-cell" OrElse _isSheet Then cell.PendingEmpty = Math.Min(cell.PendingEmpty + cell.CellRepeat, PreviewHtml.MaxSheetCols)
                 Else
                     _sb.Append("</td>")
                     ' Repeats stop at column 60. At column 58 with a repeat of 5, one copy is
                     ' added, giving 2 cells.
-                    For i As Integer = 2 To Math.Min(cell.CellRepeat, 60 - cell.Column)
+                    For i As Integer = 2 To Math.Min(cell.CellRepeat, PreviewHtml.MaxSheetCols - cell.Column)
                         _sb.Append("<td>").Append(content).Append("</td>")
                     Next
                     cell.PendingEmpty = 0
