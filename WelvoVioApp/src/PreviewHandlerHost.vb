@@ -279,12 +279,10 @@ Public Class PreviewHandlerHost
                                                       Try
                                                           Dim cr = ClientRect()
                                                           _handler.SetRect(cr)
-                                                          ' These flags equal RDW_INVALIDATE, RDW_ERASE,
-                                                          ' RDW_ALLCHILDREN and RDW_UPDATENOW: invalidate,
-                                                          ' erase and repaint the host and the handler's child
-                                                          ' windows at once.
+                                                          ' Invalidate, erase and repaint the host and the
+                                                          ' handler's child windows at once.
                                                           RedrawWindow(_hwnd, IntPtr.Zero, IntPtr.Zero,
-                                                              &H1 Or &H4 Or &H80 Or &H100)
+                                                              RDW_INVALIDATE Or RDW_ERASE Or RDW_ALLCHILDREN Or RDW_UPDATENOW)
                                                       Catch
                                                       End Try
                                                   End Sub))
