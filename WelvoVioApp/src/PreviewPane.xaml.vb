@@ -523,7 +523,7 @@ Partial Public Class PreviewPane
                                          ' Only wider images are decoded smaller; a narrower one keeps its own size.
                                          Using fs = File.OpenRead(filePath)
                                              Dim width = BitmapDecoder.Create(fs, BitmapCreateOptions.DelayCreation, BitmapCacheOption.None).Frames(0).PixelWidth
-                                             If width > MaxMapPoints Then img.DecodePixelWidth = MaxMapPoints
+                                             If width > 2000 Then img.DecodePixelWidth = 2000
                                          End Using
                                          img.UriSource = New Uri(filePath)
                                          img.EndInit()
