@@ -350,14 +350,14 @@ Partial Public Class PreviewPane
         ShowOnly(HandlerContainer)
         ' Runs at Loaded priority, after the host has been made visible and laid out. The identity
         ' check drops the call if another file was selected meanwhile. On failure, Open returns
-        ' the message to show in key.
+        ' the message to show in errorText.
         Dispatcher.BeginInvoke(DispatcherPriority.Loaded, Sub()
                                                               If _hit IsNot hit Then Return
-                                                              Dim key As String = Nothing
+                                                              Dim errorText As String = Nothing
                                                               If Not File.Exists(hit.Path) Then
                                                                   ShowMessage($"Die Datei ist nicht erreichbar:{vbLf}{hit.Path}")
-                                                              ElseIf Not _handlerHost.Open(hit.Path, key) Then
-                                                                  ShowMessage(key)
+                                                              ElseIf Not _handlerHost.Open(hit.Path, errorText) Then
+                                                                  ShowMessage(errorText)
                                                               End If
                                                               Busy.Visibility = Visibility.Collapsed
                                                           End Sub)
