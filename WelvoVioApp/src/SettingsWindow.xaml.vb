@@ -628,8 +628,8 @@ Partial Public Class SettingsWindow
     Private Function ToRootItem(r As RootStatus, st As IndexerStatus) As RootStatusItem
         ' The theme brush may be missing; Nothing then leaves the detail in the default
         ' foreground.
-        Dim dim2 = TryFindResource("TextFillColorSecondaryBrush")
-        Dim secondary As Brush = If(TypeOf dim2 Is Brush, CType(dim2, Brush), Nothing)
+        Dim resource = TryFindResource("TextFillColorSecondaryBrush")
+        Dim secondary As Brush = If(TypeOf resource Is Brush, CType(resource, Brush), Nothing)
         Dim scanningThis As Boolean = Not String.IsNullOrEmpty(st.ScanFolder) AndAlso PathUtil.IsUnder(st.ScanFolder, r.Path)
 
         If Not r.Reachable Then
