@@ -4,7 +4,7 @@ Imports System.Threading
 Imports System.Windows
 Imports Microsoft.Extensions.Logging
 
-''' <summary>Der Ordner-Assistent (Features.md 4.12, TE-12): Willkommen ->
+''' <summary>Der Ordner-Assistent: Willkommen ->
 ''' Ordner -> Netzlaufwerk -> Überprüfen -> Fertig. Schreibt am Ende
 ''' gebündelt in die Konfiguration.</summary>
 Partial Public Class FolderWizard
